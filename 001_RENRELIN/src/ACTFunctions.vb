@@ -408,15 +408,15 @@ Public Class ACTFunctions
         Try
             If NewRecordType = NewRecordTypeEnum.Contact Then
                 Dim FieldDesc As ContactFieldDescriptor = ACTFM.Contacts.GetContactFieldDescriptor(Name, True)
-                FieldDesc.SetValue(cList.Item(recordIndex), Value)
+                FieldDesc.SetValue(NewContact, Value)
                 FieldDesc = Nothing
             ElseIf NewRecordType = NewRecordTypeEnum.Group Then
                 Dim FieldDesc As GroupFieldDescriptor = ACTFM.Groups.GetGroupFieldDescriptor(Name, True)
-                FieldDesc.SetValue(gList.Item(recordIndex), Value)
+                FieldDesc.SetValue(NewGroup, Value)
                 FieldDesc = Nothing
             ElseIf NewRecordType = NewRecordTypeEnum.Company Then
                 Dim FieldDesc As CompanyFieldDescriptor = ACTFM.Companies.GetCompanyFieldDescriptor(Name, True)
-                FieldDesc.SetValue(compList.Item(recordIndex), Value)
+                FieldDesc.SetValue(NewCompany, Value)
                 FieldDesc = Nothing
             End If
         Catch ex As Exception

@@ -357,18 +357,18 @@ Imports System.Xml
 
             If NewRecordType = NewRecordTypeEnum.Contact Then
                 ConDesc = ACTFM.Contacts.GetContactFieldDescriptor(Name, True)
-                ConDesc.SetValue(cList.Item(RecordIndex), Value)
+                ConDesc.SetValue(NewContact, Value)
 
                 ConDesc = Nothing
 
             ElseIf NewRecordType = NewRecordTypeEnum.Group Then
                 GroupDesc = ACTFM.Groups.GetGroupFieldDescriptor(Name, True)
-                GroupDesc.SetValue(gList.Item(RecordIndex), Value)
+                GroupDesc.SetValue(NewGroup, Value)
 
                 GroupDesc = Nothing
             ElseIf NewRecordType = NewRecordTypeEnum.Company Then
                 compDesc = ACTFM.Companies.GetCompanyFieldDescriptor(Name, True)
-                compDesc.SetValue(compList.Item(RecordIndex), Value)
+                compDesc.SetValue(NewCompany, Value)
                 compDesc = Nothing
             End If
         Catch ex As Exception
@@ -645,7 +645,7 @@ Imports System.Xml
 
     Public Sub MoveLast() Implements IACTFunctions.MoveLast
         ClearErrors()
-        RecordIndex = cList.Count - 1
+        RecordIndex = RecordCount() - 1
     End Sub
 
     Public Sub MoveFirst() Implements IACTFunctions.MoveFirst

@@ -1,0 +1,79 @@
+' Stand-in for the Act.Framework SDK (see ActFramework.vb): groups and their static members.
+Imports Act.Framework.Contacts
+Imports Act.Framework.MutableEntities
+Imports Act.Shared.Collections
+
+Namespace Act.Framework.Groups
+
+    Public Class Group
+        Inherits MutableEntity
+
+        Friend Sub New(ByVal db As Database, ByVal row As DataRow)
+            MyBase.New(db, row)
+        End Sub
+
+        Public Property Name As String
+            Get
+                Return Field("NAME")
+            End Get
+            Set(ByVal value As String)
+                Field("NAME") = value
+            End Set
+        End Property
+
+        Public Sub SetParent(ByVal parent As Group)
+            Field("PARENTID") = parent.ID.ToString()
+            Db.Save()
+        End Sub
+
+        ''' <summary>
+        ''' Adds each contact that is not yet a member, and writes the file.
+        ''' </summary>
+        Public Sub AppendStaticContacts(ByVal contacts As ContactList)
+            Dim members As DataTable = Db.Data.Tables("TBL_GROUP_CONTACT")
+            For Each contact As Contact In contacts
+                If Not members.Rows.Cast(Of DataRow)().Any(Function(m) CStr(m("GROUPID")) = ID.ToString() AndAlso CStr(m("CONTACTID")) = contact.ID.ToString()) Then
+                    members.Rows.Add(ID.ToString(), contact.ID.ToString())
+                End If
+            Next
+            Db.Save()
+        End Sub
+    End Class
+
+    Public Class GroupList
+        Inherits ReadOnlyCollection(Of Group)
+
+        Friend Sub New(ByVal groups As IList(Of Group))
+            MyBase.New(groups)
+        End Sub
+    End Class
+
+    Public Class GroupFieldDescriptor
+        Inherits FieldDescriptor
+
+        Friend Sub New(ByVal column As DataColumn)
+            MyBase.New(column)
+        End Sub
+    End Class
+
+    Public Class GroupManager
+        Private ReadOnly Db As Database
+
+        Friend Sub New(ByVal db As Database)
+            Me.Db = db
+        End Sub
+
+        Public Function GetGroups(ByVal sort() As SortCriteria) As GroupList
+            Return New GroupList(SortCriteria.Sort(Db.Records("TBL_GROUP", Function(row) New Group(Db, row)), sort))
+        End Function
+
+        Public Function CreateGroup() As Group
+            Return New Group(Db, Db.NewRow("TBL_GROUP"))
+        End Function
+
+        Public Function GetGroupFieldDescriptor(ByVal name As String, ByVal isRealName As Boolean) As GroupFieldDescriptor
+            Return New GroupFieldDescriptor(Db.Column("TBL_GROUP", name))
+        End Function
+    End Class
+
+End Namespace
