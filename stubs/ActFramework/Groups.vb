@@ -31,9 +31,11 @@ Namespace Act.Framework.Groups
         ''' </summary>
         Public Sub AppendStaticContacts(ByVal contacts As ContactList)
             Dim members As DataTable = Db.Data.Tables("TBL_GROUP_CONTACT")
+            Dim groupId As String = ID.ToString()
             For Each contact As Contact In contacts
-                If Not members.Rows.Cast(Of DataRow)().Any(Function(m) CStr(m("GROUPID")) = ID.ToString() AndAlso CStr(m("CONTACTID")) = contact.ID.ToString()) Then
-                    members.Rows.Add(ID.ToString(), contact.ID.ToString())
+                Dim contactId As String = contact.ID.ToString()
+                If Not members.Rows.Cast(Of DataRow)().Any(Function(m) CStr(m("GROUPID")) = groupId AndAlso CStr(m("CONTACTID")) = contactId) Then
+                    members.Rows.Add(groupId, contactId)
                 End If
             Next
             Db.Save()
