@@ -156,6 +156,31 @@ Namespace Act.Framework.MutableEntities
     End Class
 
     ''' <summary>
+    ''' The base of Group and Company: a named record that can sit under a parent of its own kind.
+    ''' </summary>
+    Public MustInherit Class NamedEntity(Of T As MutableEntity)
+        Inherits MutableEntity
+
+        Friend Sub New(ByVal db As Database, ByVal row As DataRow)
+            MyBase.New(db, row)
+        End Sub
+
+        Public Property Name As String
+            Get
+                Return Field("NAME")
+            End Get
+            Set(ByVal value As String)
+                Field("NAME") = value
+            End Set
+        End Property
+
+        Public Sub SetParent(ByVal parent As T)
+            Field("PARENTID") = parent.ID.ToString()
+            Db.Save()
+        End Sub
+    End Class
+
+    ''' <summary>
     ''' The base of the three field descriptors: reads and writes one field of a record.
     ''' </summary>
     Public MustInherit Class FieldDescriptor

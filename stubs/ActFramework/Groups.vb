@@ -6,24 +6,10 @@ Imports Act.Shared.Collections
 Namespace Act.Framework.Groups
 
     Public Class Group
-        Inherits MutableEntity
+        Inherits NamedEntity(Of Group)
 
         Friend Sub New(ByVal db As Database, ByVal row As DataRow)
             MyBase.New(db, row)
-        End Sub
-
-        Public Property Name As String
-            Get
-                Return Field("NAME")
-            End Get
-            Set(ByVal value As String)
-                Field("NAME") = value
-            End Set
-        End Property
-
-        Public Sub SetParent(ByVal parent As Group)
-            Field("PARENTID") = parent.ID.ToString()
-            Db.Save()
         End Sub
 
         ''' <summary>
