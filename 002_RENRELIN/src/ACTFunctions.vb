@@ -613,7 +613,7 @@ Imports System.Xml
 
             LookupCol = ACTFM.Lookups.GetCriteriaColumn(CriteriaTable, CriteriaField, True)
             Dim arrCrit(0) As Lookups.Criteria
-            arrCrit(0) = New Lookups.Criteria(CType(0, Lookups.LogicalOperator), 0, 0, LookupCol, CType(3, Lookups.OperatorEnum), CompanyName)
+            arrCrit(0) = New Lookups.Criteria(Lookups.LogicalOperator.None, 0, 0, LookupCol, Lookups.OperatorEnum.Equal, CompanyName)
             Dim CL As Companies.CompanyList
             Dim C As Companies.Company
             CL = ACTFM.Lookups.LookupCompaniesReplace(arrCrit).GetCompanies(Nothing)
