@@ -541,9 +541,7 @@ Public Class ACTFunctions
             ReturnFields = Nothing
         End If
 
-        ' RecordIndex and recordIndex are the same field, because Visual Basic names are
-        ' case-insensitive. Every import call and every record move works on this one cursor.
-        recordIndex = 0
+        RecordIndex = 0
 
     End Sub
 
@@ -562,15 +560,15 @@ Public Class ACTFunctions
         Try
             If InStr(RecordType, "contact", CompareMethod.Text) <> 0 Then
                 Dim FieldDesc As ContactFieldDescriptor = ACTFM.Contacts.GetContactFieldDescriptor(Name, True)
-                Value = CType(FieldDesc.GetValue(cList.Item(recordIndex)), String)
+                Value = CType(FieldDesc.GetValue(cList.Item(RecordIndex)), String)
                 FieldDesc = Nothing
             ElseIf InStr(RecordType, "group", CompareMethod.Text) <> 0 Then
                 Dim FieldDesc As GroupFieldDescriptor = ACTFM.Groups.GetGroupFieldDescriptor(Name, True)
-                Value = CType(FieldDesc.GetValue(gList.Item(recordIndex)), String)
+                Value = CType(FieldDesc.GetValue(gList.Item(RecordIndex)), String)
                 FieldDesc = Nothing
             ElseIf InStr(RecordType, "compan", CompareMethod.Text) <> 0 Then
                 Dim FieldDesc As CompanyFieldDescriptor = ACTFM.Companies.GetCompanyFieldDescriptor(Name, True)
-                Value = CType(FieldDesc.GetValue(compList.Item(recordIndex)), String)
+                Value = CType(FieldDesc.GetValue(compList.Item(RecordIndex)), String)
                 FieldDesc = Nothing
             End If
 
@@ -618,15 +616,15 @@ Public Class ACTFunctions
                     For iterator = 0 To ReturnFields.Count - 1
                         If InStr(RecordType, "contact", CompareMethod.Text) <> 0 Then
                             ContactFieldDesc = ACTFM.Contacts.GetContactFieldDescriptor(CStr(ReturnFields.Item(iterator)), False)
-                            DRow.Item(ReturnFields.Item(iterator)) = ContactFieldDesc.GetValue(cList.Item(recordIndex))
+                            DRow.Item(ReturnFields.Item(iterator)) = ContactFieldDesc.GetValue(cList.Item(RecordIndex))
                             ContactFieldDesc = Nothing
                         ElseIf InStr(RecordType, "group", CompareMethod.Text) <> 0 Then
                             GroupFieldDesc = ACTFM.Groups.GetGroupFieldDescriptor(CStr(ReturnFields.Item(iterator)), False)
-                            DRow.Item(ReturnFields.Item(iterator)) = GroupFieldDesc.GetValue(gList.Item(recordIndex))
+                            DRow.Item(ReturnFields.Item(iterator)) = GroupFieldDesc.GetValue(gList.Item(RecordIndex))
                             GroupFieldDesc = Nothing
                         ElseIf InStr(RecordType, "compan", CompareMethod.Text) <> 0 Then
                             CompanyFieldDesc = ACTFM.Companies.GetCompanyFieldDescriptor(CStr(ReturnFields.Item(iterator)), False)
-                            DRow.Item(ReturnFields.Item(iterator)) = CompanyFieldDesc.GetValue(compList.Item(recordIndex))
+                            DRow.Item(ReturnFields.Item(iterator)) = CompanyFieldDesc.GetValue(compList.Item(RecordIndex))
                             CompanyFieldDesc = Nothing
                         End If
                     Next
