@@ -90,10 +90,10 @@ Public Class ACTFunctions
         ClearErrors()
 
         ' Nothing arguments become empty strings before they are passed to LogOn.
-        If Username Is Nothing Then Username = New String("")
-        If Password Is Nothing Then Password = New String("")
-        If DBHost Is Nothing Then DBHost = New String("")
-        If DBName Is Nothing Then DBName = New String("")
+        If Username Is Nothing Then Username = ""
+        If Password Is Nothing Then Password = ""
+        If DBHost Is Nothing Then DBHost = ""
+        If DBName Is Nothing Then DBName = ""
 
 
         If [Shared] = True Then
@@ -146,15 +146,12 @@ Public Class ACTFunctions
         Dim DRow As DataRow
         Dim DCol As DataColumn
         Dim sortCriterias(0) As SortCriteria
-        Dim DForm As String
-        Dim SortCriteria As SortCriteria
 
         Try
             ' The groups are sorted by name, ascending. The XML looks like
             ' <GroupList_DataSet><GroupList_DataTable><Group>name</Group><GroupID>guid</GroupID></GroupList_DataTable>...</GroupList_DataSet>,
             ' with one table element per group.
-            SortCriteria = New SortCriteria(CType(ACTFM.Groups.GetGroupFieldDescriptor("TBL_GROUP.NAME", True), PropertyDescriptor), ListSortDirection.Ascending)
-            sortCriterias(0) = SortCriteria
+            sortCriterias(0) = New SortCriteria(ACTFM.Groups.GetGroupFieldDescriptor("TBL_GROUP.NAME", True), ListSortDirection.Ascending)
             NewGroupList = ACTFM.Groups.GetGroups(sortCriterias)
             DSet = New DataSet
             DSet.DataSetName = "GroupList_DataSet"
@@ -181,11 +178,9 @@ Public Class ACTFunctions
                 DTable.Rows.Add(DRow)
             Next
 
-            DForm = DSet.GetXml()
-
             ' On failure the function ends without a Return, so it returns Nothing and the message
             ' is in ErrorText.
-            Return DForm
+            Return DSet.GetXml()
         Catch ex As Exception
             strErrorText = "Error getting group list.  " & ex.Message
         End Try
@@ -312,7 +307,6 @@ Public Class ACTFunctions
 
                     Dim CompanyList As CompanyList = ACTFM.Companies.GetCompanies(Nothing)
                     Dim iterator As Integer
-                    Dim companyFound As Boolean = False
                     Dim returnCompany As Company = Nothing
                     For iterator = 0 To CompanyList.Count - 1
                         If (UCase(CompanyList.Item(iterator).Name.ToString()) = UCase(NewRecordName)) Then
@@ -333,7 +327,6 @@ Public Class ACTFunctions
 
                     Dim GroupList As GroupList = ACTFM.Groups.GetGroups(Nothing)
                     Dim iterator As Integer
-                    Dim groupFound As Boolean = False
                     Dim returnGroup As Group = Nothing
                     For iterator = 0 To GroupList.Count - 1
                         If (UCase(GroupList.Item(iterator).Name.ToString()) = UCase(NewRecordName)) Then
@@ -594,7 +587,6 @@ Public Class ACTFunctions
         Dim ContactFieldDesc As ContactFieldDescriptor
         Dim GroupFieldDesc As GroupFieldDescriptor
         Dim CompanyFieldDesc As CompanyFieldDescriptor
-        Dim DForm As String
         Try
             ' GetXml encodes the spaces in these names, so the root element is
             ' Return_x0020_Values_x0020_DataSet.
@@ -636,9 +628,7 @@ Public Class ACTFunctions
 
             DSet.Tables.Add(DTable)
 
-            DForm = DSet.GetXml()
-
-            Return DForm
+            Return DSet.GetXml()
 
         Catch ex As Exception
             strErrorText = "Error getting values from current record.  " & ex.Message

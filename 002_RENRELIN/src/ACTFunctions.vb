@@ -109,10 +109,8 @@ Imports System.Xml
         Try
             Dim GroupCriteria(0) As [Shared].Collections.SortCriteria
             Dim gl As Groups.GroupList
-            Dim strGroups As String
 
-            Dim srtcrit As New [Shared].Collections.SortCriteria(ACTFM.Groups.GetGroupFieldDescriptor("TBL_GROUP.NAME", True), System.ComponentModel.ListSortDirection.Ascending)
-            GroupCriteria(0) = srtcrit
+            GroupCriteria(0) = New [Shared].Collections.SortCriteria(ACTFM.Groups.GetGroupFieldDescriptor("TBL_GROUP.NAME", True), System.ComponentModel.ListSortDirection.Ascending)
             gl = ACTFM.Groups.GetGroups(GroupCriteria)
 
             ' Create a DataSet
@@ -145,8 +143,7 @@ Imports System.Xml
                 dt.Rows.Add(row)
             Next
 
-            strGroups = ds.GetXml
-            Return strGroups
+            Return ds.GetXml
         Catch ex As Exception
             strErrorText = "Error getting group list.  " & ex.Message
             Return Nothing
@@ -261,9 +258,7 @@ Imports System.Xml
                 Case NewRecordTypeEnum.Company
                     Dim C As Companies.CompanyList
                     C = ACTFM.Companies.GetCompanies(Nothing)
-                    Dim FoundIT As Boolean
                     Dim c2 As Companies.Company
-                    FoundIT = False
                     Dim i As Integer
                     For i = 0 To C.Count - 1
                         If UCase(C.Item(i).Name.ToString) = UCase(NewRecordName) Then
@@ -283,9 +278,7 @@ Imports System.Xml
                 Case NewRecordTypeEnum.Group
                     Dim G As Groups.GroupList
                     G = ACTFM.Groups.GetGroups(Nothing)
-                    Dim FoundIT As Boolean
                     Dim g2 As Groups.Group
-                    FoundIT = False
                     Dim i As Integer
                     For i = 0 To G.Count - 1
                         If UCase(G.Item(i).Name.ToString) = UCase(NewRecordName) Then
@@ -337,9 +330,7 @@ Imports System.Xml
                     End If
                     NewId = NewGroup.ID
             End Select
-            Dim str As String
-            str = NewId.ToString
-            Return str
+            Return NewId.ToString
         Catch ex As Exception
             strErrorText = "Error posting record to database.  " & ex.Message
             Return Nothing
@@ -475,11 +466,10 @@ Imports System.Xml
 
         If Not FieldsNeeded Is Nothing Then
             If Not FieldsNeeded = "" Then
-                Dim fieldstring As String = FieldsNeeded
                 ' Entries are kept exactly as given, untrimmed;
                 ' "TBL_CONTACT.CONTACT;TBL_CONTACT.EMAIL" yields two fields. Each name becomes a
                 ' DataTable column in GetValues, so duplicates make that call fail.
-                Dim fields() As String = fieldstring.Split(";")
+                Dim fields() As String = FieldsNeeded.Split(";")
 
                 ReturnFields = New ArrayList
                 Dim i As Integer
@@ -593,8 +583,7 @@ Imports System.Xml
 
 
             ds.Tables.Add(dt)
-            Dim strOutXML As String = ds.GetXml
-            Return strOutXML
+            Return ds.GetXml
         Catch ex As Exception
             strErrorText = "Error getting values from current record.  " & ex.Message
             Return Nothing
