@@ -430,10 +430,10 @@ Public Class ACTFunctions
         Dim dsXMLInput As New DataSet
         Dim dtXMLInput As DataTable
         Dim drColumn As DataRow
-        Dim svcXMLReader As New System.IO.StringReader(XML)
+        Dim srXMLInput As New System.IO.StringReader(XML)
         Dim CompanyFieldDesc As CompanyFieldDescriptor
         Dim ContactFieldDesc As ContactFieldDescriptor
-        Dim ContactCoDesc As Company
+        Dim ContactCompany As Company
         Dim GroupFieldDesc As GroupFieldDescriptor
         Dim xmlSettings As New XmlReaderSettings
         ' With DtdProcessing set to Prohibit, input that carries a DTD makes ReadXml throw. That
@@ -446,7 +446,7 @@ Public Class ACTFunctions
 
             Select Case NewRecordType
                 Case NewRecordTypeEnum.Company
-                    dsXMLInput.ReadXml(XmlReader.Create(svcXMLReader, xmlSettings))
+                    dsXMLInput.ReadXml(XmlReader.Create(srXMLInput, xmlSettings))
                     dtXMLInput = dsXMLInput.Tables(0)
 
                     Dim iterator As Integer
@@ -458,7 +458,7 @@ Public Class ACTFunctions
                     Next
 
                 Case NewRecordTypeEnum.Contact
-                    dsXMLInput.ReadXml(XmlReader.Create(svcXMLReader, xmlSettings))
+                    dsXMLInput.ReadXml(XmlReader.Create(srXMLInput, xmlSettings))
                     dtXMLInput = dsXMLInput.Tables(0)
 
                     Dim iterator As Integer
@@ -470,8 +470,8 @@ Public Class ACTFunctions
                         ' with that ID. If no company has that ID, the (0) index throws and the
                         ' rest of the rows are skipped.
                         If UCase(drColumn("FieldName")) = "TBL_CONTACT.COMPANYID" Then
-                            ContactCoDesc = ACTFM.Companies.GetCompaniesByID(Nothing, New Guid(CType(drColumn("Value"), String)))(0)
-                            ACTFM.Contacts.SetCompanyLink(Me.NewContact, ContactCoDesc)
+                            ContactCompany = ACTFM.Companies.GetCompaniesByID(Nothing, New Guid(CType(drColumn("Value"), String)))(0)
+                            ACTFM.Contacts.SetCompanyLink(Me.NewContact, ContactCompany)
                         Else
                             ContactFieldDesc = ACTFM.Contacts.GetContactFieldDescriptor(CStr(drColumn("FieldName")), True)
                             ContactFieldDesc.SetValue(Me.NewContact, drColumn("Value"))
@@ -479,7 +479,7 @@ Public Class ACTFunctions
                     Next
 
                 Case NewRecordTypeEnum.Group
-                    dsXMLInput.ReadXml(XmlReader.Create(svcXMLReader, xmlSettings))
+                    dsXMLInput.ReadXml(XmlReader.Create(srXMLInput, xmlSettings))
                     dtXMLInput = dsXMLInput.Tables(0)
 
                     Dim iterator As Integer
@@ -645,10 +645,10 @@ Public Class ACTFunctions
 
         Try
 
-            Dim fieldDescriptor As String = "NAME"
+            Dim criteriaField As String = "NAME"
             Dim tableName As String = "TBL_COMPANY"
 
-            Dim CompField As CriteriaColumn = ACTFM.Lookups.GetCriteriaColumn(tableName, fieldDescriptor, True)
+            Dim CompField As CriteriaColumn = ACTFM.Lookups.GetCriteriaColumn(tableName, criteriaField, True)
 
             Dim CommCriteria(0) As Criteria
             CommCriteria(0) = _

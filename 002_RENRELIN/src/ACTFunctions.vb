@@ -134,12 +134,12 @@ Imports System.Xml
             ds.Tables.Add(dt)
 
             Dim row As DataRow
-            Dim thing As Groups.Group
+            Dim grp As Groups.Group
 
-            For Each thing In gl ' loops through the groups
+            For Each grp In gl ' loops through the groups
                 row = dt.NewRow()
-                row("Group") = thing.Name.ToString ' Add the group name and ID to the dataset
-                row("GroupID") = thing.ID.ToString
+                row("Group") = grp.Name.ToString ' Add the group name and ID to the dataset
+                row("GroupID") = grp.ID.ToString
                 dt.Rows.Add(row)
             Next
 
@@ -169,8 +169,8 @@ Imports System.Xml
             For i = 0 To NewRecordIDs.Count - 1
                 newids(i) = CType(NewRecordIDs.Item(i), Guid)
             Next
-            Dim cols As Contacts.ContactList = ACTFM.Contacts.GetContactsByID(Nothing, newids)
-            DestinationGroup.AppendStaticContacts(cols)
+            Dim contactsToAdd As Contacts.ContactList = ACTFM.Contacts.GetContactsByID(Nothing, newids)
+            DestinationGroup.AppendStaticContacts(contactsToAdd)
             DestinationGroup.Update()
 
         End If
@@ -395,9 +395,9 @@ Imports System.Xml
                 For i = 0 To tbl.Rows.Count - 1
                     row = tbl.Rows.Item(i)
 
-                    Dim conDesc As Companies.CompanyFieldDescriptor
-                    conDesc = ACTFM.Companies.GetCompanyFieldDescriptor(row("FieldName"), True)
-                    conDesc.SetValue(Me.NewCompany, row("Value"))
+                    Dim compDesc As Companies.CompanyFieldDescriptor
+                    compDesc = ACTFM.Companies.GetCompanyFieldDescriptor(row("FieldName"), True)
+                    compDesc.SetValue(Me.NewCompany, row("Value"))
                 Next
             ElseIf NewRecordType = NewRecordTypeEnum.Contact Then
 
